@@ -23,14 +23,15 @@ Public Class Form1
         For TargetsProgrammed = 0 To NumberOfTargets - 1
             ' If the BackgroundWorker is cancelled, exit the routine
             If BackgroundProgrammer.CancellationPending Then
-                ' Cancellation is only checked between targets, so the target in progress always
-                ' finishes first. Setting this makes e.Cancelled True in RunWorkerCompleted.
+                ' Program stops the target in progress after its current line, so no further
+                ' target is started. Setting this makes e.Cancelled True in RunWorkerCompleted.
                 e.Cancel = True
                 Exit Sub
             End If
             CurrentSentry = TargetList(TargetsProgrammed)
             SENTRYNET.Program(BackgroundProgrammer, TargetList(TargetsProgrammed), hexfilestring)
         Next TargetsProgrammed
+        e.Cancel = BackgroundProgrammer.CancellationPending ' a cancel during the last target
 
     End Sub
     Private Sub BackgroundProgrammer_RunWorkerCompleted(ByVal sender As Object, ByVal e As System.ComponentModel.RunWorkerCompletedEventArgs) Handles BackgroundProgrammer.RunWorkerCompleted

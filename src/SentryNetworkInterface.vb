@@ -45,7 +45,7 @@ Public Class SentryNetworkInterface
             End Try
         End Function
         Public Sub SendLine(ByVal thedata As String) ' we have a line of text to send to the bootloader
-            txbuffer = StringBytes(thedata) ' crlf termination is included in the file
+            txbuffer = StringBytes(thedata) ' the caller includes the crlf termination
             If Not ns.CanWrite Then MsgBox("cannot write to the sentry")
             Try
                 ns.Write(txbuffer, 0, txbuffer.Length) ' send this to th ebootloader, this line "cannot write to the sentry" is catching but continuing Sentry programming successfully
@@ -161,7 +161,7 @@ Public Class SentryNetworkInterface
 
         Public Sub New()
             listener = New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Any, 735)) ' * listens on port 735
-            TargetEP = New Net.IPEndPoint(Net.IPAddress.Parse("255.255.255.255"), targetPort) ' we send broadcast datagrams to this ip and port
+            TargetEP = New Net.IPEndPoint(Net.IPAddress.Parse(My.Settings.BroadcastAddress), targetPort) ' we send broadcast datagrams to this ip and port
             listener.EnableBroadcast = True ' NIC MUST BE ENABLED FOR BROADCAST ELSE WILL GET AN ACCESS VIOLATION AT SEND
             BackgroundListener.RunWorkerAsync() ' constant background listener
             AddHandler TimeoutTimer.Elapsed, AddressOf TimeoutTimer_Elapsed
@@ -794,7 +794,7 @@ Public Class SentryNetworkInterface
             ' Cancellation is checked only between lines, so the line in progress is always sent
             ' whole.
             While Not bw.CancellationPending And hexline IsNot Nothing ' send everything unless we encounter file read error, or until cancel is pressed
-                ProgrammingLink.SendLine(hexline)
+                ProgrammingLink.SendLine(hexline & vbCrLf) ' ReadLine drops the crlf that Sentry needs to process the line
                 sentbytes += hexline.Length
                 hexline = file.ReadLine
             End While

@@ -49,5 +49,31 @@ Namespace My
                 Me("HexFilePath") = value
             End Set
         End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(), Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), Global.System.Configuration.DefaultSettingValueAttribute("255.255.255.255")> _
+        Public Property BroadcastAddress() As String
+            Get
+                Return CType(Me("BroadcastAddress"), String)
+            End Get
+            Set(ByVal value As String)
+                Me("BroadcastAddress") = value
+            End Set
+        End Property
     End Class
+End Namespace
+
+Namespace My
+
+    <Global.Microsoft.VisualBasic.HideModuleNameAttribute(), _
+     Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+     Global.System.Runtime.CompilerServices.CompilerGeneratedAttribute()> _
+    Friend Module MySettingsProperty
+
+        <Global.System.ComponentModel.Design.HelpKeywordAttribute("My.Settings")> _
+        Friend ReadOnly Property Settings() As Global.SentryApplicationProgrammer.My.MySettings
+            Get
+                Return Global.SentryApplicationProgrammer.My.MySettings.Default
+            End Get
+        End Property
+    End Module
 End Namespace

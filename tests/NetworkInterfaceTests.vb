@@ -36,12 +36,12 @@ Public Class NetworkInterfaceTests
         ' A unit whose name has no zero terminator.
         Using unit As New Net.Sockets.UdpClient(New Net.IPEndPoint(Net.IPAddress.Parse("127.0.0.20"), 734))
             Dim asked As String = ""
-            Dim answering As Task = Task.Run(Sub()
-                                                 Dim asker As Net.IPEndPoint = Nothing
-                                                 asked = Text.Encoding.ASCII.GetString(unit.Receive(asker))
-                                                 Dim reply As Byte() = {1, 2, 3, 4, 5, 6, 7, &HF8, 80, 108, 97, 105, 110}
-                                                 unit.Send(reply, reply.Length, asker)
-                                             End Sub)
+            Task.Run(Sub()
+                         Dim asker As Net.IPEndPoint = Nothing
+                         asked = Text.Encoding.ASCII.GetString(unit.Receive(asker))
+                         Dim reply As Byte() = {1, 2, 3, 4, 5, 6, 7, &HF8, 80, 108, 97, 105, 110}
+                         unit.Send(reply, reply.Length, asker)
+                     End Sub)
             read = Sentries.ReadSentryIdentAtIP("127.0.0.20")
             Assert.Equal("GETSIDS:", asked)
             Assert.Equal("F807060504030201", read.SID)

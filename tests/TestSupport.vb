@@ -82,14 +82,15 @@ Class DialogAnswerer
 
     Private Sub Ticker_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles Ticker.Tick
         For Each box As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Modal).ToList()
+            ' Mono's message box keeps its text in this field.
+            Dim text As Reflection.FieldInfo = box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
             Dim nameBox As Control = Find(box, Function(c) TypeOf c Is ComboBox AndAlso c.Focused)
-            If nameBox IsNot Nothing Then
+            If text IsNot Nothing Then
+                Message = CStr(text.GetValue(box))
+                box.Close()
+            ElseIf nameBox IsNot Nothing Then
                 nameBox.Text = FileToChoose
                 CType(Find(box, Function(c) c.Text = "Open"), Button).PerformClick()
-            Else
-                ' Mono's message box keeps its text in this field.
-                Message = CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box))
-                box.Close()
             End If
         Next
     End Sub

@@ -37,7 +37,7 @@ Public Class WindowTests
     Public Sub ChoosingAnExistingFileKeepsSavesAndShowsItCut()
         Dim folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), New String("f"c, 80))).FullName
         Dim chosen As String = HexFile(1, folder)
-        Using window As Form1 = ShowWindow(Path.Combine(Path.GetTempPath(), "missing", "none.hex")), answerer As New DialogAnswerer With {.FileToChoose = chosen}
+        Using window As Form1 = ShowWindow(Path.Combine(folder, "none.hex")), answerer As New DialogAnswerer With {.FileToChoose = chosen}
             window.FileOpenBtn.PerformClick()
 
             Assert.Equal(chosen, Settings.HexFilePath)

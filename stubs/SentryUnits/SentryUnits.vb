@@ -87,13 +87,9 @@ Class SentryUnit
     Public Function Status() As Byte()
         SyncLock Me
             Dim record(32) As Byte
-            Dim admTag As String = "0000000000000000"
             Array.Copy(Master, record, 8)
-            If ADMs.Count > 0 Then
-                Array.Copy(RAM, &H10, record, 8, 8)
-                admTag = TagText(RAM.Skip(&H10).Take(8).ToArray())
-            End If
-            Dim fields As String = Name & Chr(0) & TagText(Master) & Chr(0) & admTag & Chr(0) & record(32) & Chr(0)
+            If ADMs.Count > 0 Then Array.Copy(RAM, &H10, record, 8, 8)
+            Dim fields As String = Name & Chr(0) & TagText(Master) & Chr(0) & TagText(record.Skip(8).Take(8).ToArray()) & Chr(0) & record(32) & Chr(0)
             Return record.Concat(Text.Encoding.GetEncoding(28591).GetBytes(fields)).ToArray()
         End SyncLock
     End Function

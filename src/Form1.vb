@@ -48,6 +48,7 @@ Public Class Form1
         Me.UseWaitCursor = False
         Cursor.Current = Cursors.Default
         If e.Cancelled = True Then MsgBox("canceled", MsgBoxStyle.OkOnly)
+        If e.Error IsNot Nothing Then MsgBox(e.Error.Message, MsgBoxStyle.OkOnly) ' the upload failed
 
         Beep()
     End Sub
@@ -91,6 +92,9 @@ Public Class Form1
         Dim bytedata() As Byte
         Dim hexlen As Integer
 
+        ' Checked again here because the file may have gone since it was selected.
+        If CheckHexFileOK() = False Then Exit Sub
+
         Me.UseWaitCursor = True
         Cursor.Show()
         SearchButton.Enabled = False
@@ -98,13 +102,10 @@ Public Class Form1
         ProgramButton.Enabled = False
         CancelProgrammingButton.Enabled = True
 
-        ' Checked again here because the file may have gone since it was selected.
-        If CheckHexFileOK() = False Then Exit Sub
-
         ' NOTE the characters in the file appear to be UNICODE and not ansi  
         ' so we convert it to the bytes that represent UNICODE into TTL chars.
 
-        FileStrm = New FileStream(My.Settings.HexFilePath, FileMode.Open)
+        FileStrm = New FileStream(My.Settings.HexFilePath, FileMode.Open, FileAccess.Read)
         'init the byte array to the file length
         ReDim bytedata(FileStrm.Length() - 1)
         'read the bytes into the byte array

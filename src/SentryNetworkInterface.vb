@@ -35,11 +35,12 @@ Public Class SentryNetworkInterface
                     ns.ReadTimeout = 500
                     ns.WriteTimeout = 1000 ' this is to try and get past the "cannot write to the sentry" messagebox at ns.write
                     ' If no welcome arrives within ReadTimeout, Read throws and the connection is
-                    ' reported as failed. The welcome bytes are not counted in BytesRead.
+                    ' closed and reported as failed. The welcome bytes are not counted in BytesRead.
                     ns.Read(rxbuffer, offset:=0, size:=rxbuffer.Length) ' there is an expected welcome myessage from the bootloader
                     ConnectTo = True
                 End If
             Catch ex As Exception
+                If myClient IsNot Nothing Then myClient.Close() ' a connection may be open
                 MsgBox(ex.ToString)
                 Return False
             End Try
@@ -48,8 +49,10 @@ Public Class SentryNetworkInterface
             txbuffer = StringBytes(thedata) ' the caller includes the crlf termination
             If Not ns.CanWrite Then MsgBox("cannot write to the sentry")
             Try
-                ns.Write(txbuffer, 0, txbuffer.Length) ' send this to th ebootloader, this line "cannot write to the sentry" is catching but continuing Sentry programming successfully
+                ns.Write(txbuffer, 0, txbuffer.Length) ' send this to th ebootloader
             Catch
+                myClient.Close() ' a line that cannot be written ends the upload with this error
+                Throw
             End Try
             Try
                 ReadEcho() ' Sentry echoes back all bytes sent
@@ -99,11 +102,12 @@ Public Class SentryNetworkInterface
                     LastMessage = listener.Receive(remoteEP:=myIpEndPoint)
 
                 Catch ex As Exception
+                    myIpEndPoint = Nothing ' nothing was received, so nothing is matched below
                 End Try
 
                 ' Only the source address is matched, not the port, so any datagram from the
-                ' target IP completes the current BlockIO.
-                If myIpEndPoint.Address.Equals(TargetEP.Address) Then ' this is the one we're waiting for
+                ' target IP completes the current BlockIO. There is no target before the first one.
+                If myIpEndPoint IsNot Nothing AndAlso TargetEP IsNot Nothing AndAlso myIpEndPoint.Address.Equals(TargetEP.Address) Then ' this is the one we're waiting for
                     LastVerifiedResponse = LastMessage
                     RXcount += LastVerifiedResponse.GetLength(dimension:=0)
                     ResponseReceived = True
@@ -231,8 +235,9 @@ Public Class SentryNetworkInterface
             Public Function Compare(a As Object, b As Object) As Integer Implements IComparer.Compare
                 Dim c As EthernetReply = CType(a, EthernetReply)
                 Dim d As EthernetReply = CType(b, EthernetReply)
-                If (c.mySourceIP < d.mySourceIP) Then Return -1
-                If (c.mySourceIP > d.mySourceIP) Then Return 1
+                ' The four parts of an IPv4 address compare as numbers in a Version.
+                If (New Version(c.mySourceIP) < New Version(d.mySourceIP)) Then Return -1
+                If (New Version(c.mySourceIP) > New Version(d.mySourceIP)) Then Return 1
                 Return 0
             End Function
         End Class
@@ -604,12 +609,12 @@ Public Class SentryNetworkInterface
             If ADMTag > "0000000000000000" Then ' there is an ADM operation present, ADM and remote ADM where applicable
                 Dim TagData As String = Right(theEthernetReply.Datagram, (Len(theEthernetReply.Datagram) - 33))
                 Dim TagList() As String = TagData.Split(Chr(0))
-                ' Exactly four zero characters must follow byte 33, and field 1 is the one stored.
+                ' Exactly four zero characters must follow byte 33.
                 If TagList.Length = 5 Then
                     ADMtagtoadd = TagList(1)
                     MasterID = TagIDAt(thebytes, 0)
                     ADMResult = thebytes(32)
-                    Dim theSentryProduct As RemoteADM = New RemoteADM(CurrentSentryIP, ADMTag, ADMtagtoadd, ADMResult) ' accumulate the list
+                    Dim theSentryProduct As RemoteADM = New RemoteADM(CurrentSentryIP, ADMTag, MasterID, ADMResult) ' accumulate the list
                     RemoteADMList.Add(theSentryProduct) ' add the list item
                 End If
             End If

@@ -135,6 +135,14 @@ Public Class NetworkInterfaceTests
         Assert.True(Sentries.Program(New ComponentModel.BackgroundWorker(), "127.0.0.4", File.ReadAllText(HexFile(30))))
         Assert.Equal(100, Sentries.ProgramPercentCompleted())
         Assert.Equal("127.0.0.4 upload: 31 lines, 0 bad checksums", UnitsLine("127.0.0.4", skip))
+
+        ' A unit that drops the connection before the first line: the upload fails.
+        Dim bootloader As Net.Sockets.TcpListener = DroppingBootloader()
+        Try
+            Assert.Throws(Of IOException)(Function() Sentries.Program(New ComponentModel.BackgroundWorker(), "127.0.0.20", File.ReadAllText(HexFile(1))))
+        Finally
+            bootloader.Stop()
+        End Try
     End Sub
 
     <Fact>

@@ -9,11 +9,39 @@ Module TestSupport
 
     ''' <summary>A SentryNetworkInterface made with no synchronization context, so that the
     ''' never-ending listeners of its shared links leave the test free to end, and with the
-    ''' broadcast address pointed at this machine (Mono takes no user setting from a .config file).</summary>
+    ''' broadcast address pointed at this machine (Mono takes no user setting from a .config file).
+    ''' The first one made, whose links are new, gets a datagram before any command.</summary>
     Function NewInterface() As SentryNetworkInterface
         SynchronizationContext.SetSynchronizationContext(Nothing)
         Settings.BroadcastAddress = "127.255.255.255"
-        Return New SentryNetworkInterface()
+        Dim made As New SentryNetworkInterface()
+        If Not LinksMade Then
+            ' As a unit's late reply may: it must leave the links listening, or no command of any
+            ' test gets its reply.
+            LinksMade = True
+            Using late As New Net.Sockets.UdpClient()
+                late.Send({0}, 1, "127.0.0.1", 736)
+            End Using
+            Thread.Sleep(200)
+        End If
+        Return made
+    End Function
+
+    Private LinksMade As Boolean
+
+    ''' <summary>A unit's bootloader on 127.0.0.20 that welcomes and at once drops the connection,
+    ''' so that no line of an upload can be written; Stop it after use.</summary>
+    Function DroppingBootloader() As Net.Sockets.TcpListener
+        Dim bootloader As New Net.Sockets.TcpListener(Net.IPAddress.Parse("127.0.0.20"), 732)
+        bootloader.Start()
+        Dim unit As New Thread(Sub()
+                                   Using connection As Net.Sockets.TcpClient = bootloader.AcceptTcpClient()
+                                       connection.GetStream().Write({13, 10}, 0, 2)
+                                       connection.LingerState = New Net.Sockets.LingerOption(True, 0)
+                                   End Using
+                               End Sub) With {.IsBackground = True}
+        unit.Start()
+        Return bootloader
     End Function
 
     ''' <summary>Form1 shown (so loaded) on this thread, with the context that brings its

@@ -66,6 +66,19 @@ Public Class WindowTests
             ' Nothing selected: it ends at once and uploads nothing.
             Program(window, False)
             Assert.DoesNotContain("127.0.0.4", UnitsSaid(skip))
+
+            ' A unit that drops the connection: the window says why the upload failed.
+            Dim bootloader As Net.Sockets.TcpListener = DroppingBootloader()
+            window.SentryListBox.DataSource = New ArrayList From {New SentryNetworkInterface.SentryIdent("127.0.0.20", "", "")}
+            Program(window, False, 0)
+            bootloader.Stop()
+            Assert.Contains("transport connection", answerer.Message)
+
+            ' The file gone since it was chosen: nothing starts, and the window stays usable.
+            File.Delete(Settings.HexFilePath)
+            window.ProgramButton.PerformClick()
+            Assert.True(window.SearchButton.Enabled)
+            Assert.False(window.CancelProgrammingButton.Enabled)
         End Using
     End Sub
 

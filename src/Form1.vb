@@ -87,10 +87,8 @@ Public Class Form1
 
     Private Sub ProgramButton_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ProgramButton.Click
 
-        Dim IPaddressString As String
         Dim FileStrm As FileStream
         Dim bytedata() As Byte
-        Dim hexlen As Integer
 
         ' Checked again here because the file may have gone since it was selected.
         If CheckHexFileOK() = False Then Exit Sub
@@ -113,7 +111,6 @@ Public Class Form1
         FileStrm.Close()
         'call a function that converts the unicode byte array to a string of TTL chars     
         hexfilestring = BytesString(bytedata)
-        hexlen = hexfilestring.Length
 
         NumberOfTargets = 0
         For x = 0 To SentryListBox.Items.Count - 1
@@ -123,9 +120,7 @@ Public Class Form1
                 ReDim Preserve TargetList(NumberOfTargets)    'increment the redim of the array by one
                 SelectedSentry = SentryListBox.Items(x)       'just type converting from an object to a SentryIdent
                 'colllect the target IP address string into the target array
-                'a dodgy double conversion using the new char array
-                IPaddressString = New String(CType(SelectedSentry.IPaddressString, Char()))
-                TargetList(NumberOfTargets) = IPaddressString 'then put in the string array
+                TargetList(NumberOfTargets) = SelectedSentry.IPaddressString
                 NumberOfTargets += 1
             End If
         Next x

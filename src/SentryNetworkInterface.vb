@@ -94,8 +94,7 @@ Public Class SentryNetworkInterface
         End Sub
 
         Private Sub BackgroundListener_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundListener.DoWork
-            Dim myIpEndPoint As Net.IPEndPoint = New Net.IPEndPoint(0, 0)
-            myIpEndPoint = Nothing
+            Dim myIpEndPoint As Net.IPEndPoint = Nothing
             While True ' we need to read the UDP port constantly, and filter out thsoe replies that we want
 
                 Try
@@ -406,7 +405,7 @@ Public Class SentryNetworkInterface
     ''' </summary>
     Private Shared Function StrzAt(ByRef thebuffer() As Byte, ByVal index As Byte) As String ' obtain string from specified index until null terminator
         Dim mychar As Char
-        Dim n As Integer = CInt(index)
+        Dim n As Integer = index
         Dim msg As String = ""
         If n < thebuffer.Length Then ' there's something there
             mychar = Chr(thebuffer(n)) ' get it
@@ -423,7 +422,7 @@ Public Class SentryNetworkInterface
 
     Private Shared Function Strz(ByVal instring As String) As String ' null terminate a string by truncating at first zero
         Dim result As String = ""
-        Dim c As New Char
+        Dim c As Char
         For n As Integer = 0 To instring.Length - 1
             c = instring(n)
             If c = Chr(0) Then Exit For
@@ -446,14 +445,13 @@ Public Class SentryNetworkInterface
     Private Shared Function TagIDAt(ByRef thebuffer() As Byte, ByVal index As Byte) As String
         Dim TheTAG As Byte()
         Dim idstringbuilder As String
-        Dim TagIDStr As String
         ' These marker strings come back in place of a tag, so they are compared and stored like
         ' any tag ID.
         If thebuffer Is Nothing Then Return "No Data" ' there is no buffer
         If (thebuffer.Length - index) < 8 Then Return "Bad Data"
         ReDim TheTAG(7)
         For n As Integer = 0 To 7
-            TheTAG(n) = thebuffer(CInt(index) + n)
+            TheTAG(n) = thebuffer(index + n)
         Next
         idstringbuilder = Nothing
         ' Bytes are printed last first, so 01 02 03 04 05 06 07 08 gives "0807060504030201", with
@@ -462,8 +460,7 @@ Public Class SentryNetworkInterface
             If TheTAG(i) <= 15 Then idstringbuilder &= "0"
             idstringbuilder &= Hex(TheTAG(i))
         Next
-        TagIDStr = idstringbuilder
-        Return TagIDStr
+        Return idstringbuilder
     End Function
 
     Private Shared Function TagBytes(TagString As String) As Byte() ' extract the byte array defined by the string
@@ -590,7 +587,6 @@ Public Class SentryNetworkInterface
         Dim SentryList As ArrayList = BroadcastLink.Broadcast(System.Text.Encoding.ASCII.GetBytes("STATUS"), 1000)
         Dim thebytes() As Byte
         Dim ADMTag As String
-        Dim ADMtagtoadd As String
         Dim theEthernetReply As EthernetReply
         Dim MasterID As String
         Dim ADMResult As Byte
@@ -611,7 +607,6 @@ Public Class SentryNetworkInterface
                 Dim TagList() As String = TagData.Split(Chr(0))
                 ' Exactly four zero characters must follow byte 33.
                 If TagList.Length = 5 Then
-                    ADMtagtoadd = TagList(1)
                     MasterID = TagIDAt(thebytes, 0)
                     ADMResult = thebytes(32)
                     Dim theSentryProduct As RemoteADM = New RemoteADM(CurrentSentryIP, ADMTag, MasterID, ADMResult) ' accumulate the list
@@ -628,7 +623,6 @@ Public Class SentryNetworkInterface
         ' block must be within the first 4096 bytes of the remote ADMs external RAM.
         CommsLink.RXcount = 0
         Dim localtagstart, localtagend As Integer
-        Dim remoteblockend As Integer
         Dim sectiondata(31) As Byte
         CurrentSentryIP = theADM.IPaddress
         Dim ADMTagString As String = theADM.ADMTag

@@ -545,16 +545,16 @@ Public Class SentryNetworkInterface
     End Sub ' copy an array of bytes into the current Sentry RAM, don't care about outcome
 
     Public Function ReadSentryIdentAtIP(ByVal theIPaddress As String) As SentryIdent
-        Dim sendbytes() As Byte = CommsLink.BlockIO(theIPaddress, StringBytes("GETSIDS:"), CommsResponseTimeout_mS)
-        If sendbytes Is Nothing Then
+        Dim replybytes() As Byte = CommsLink.BlockIO(theIPaddress, StringBytes("GETSIDS:"), CommsResponseTimeout_mS)
+        If replybytes Is Nothing Then
             SentryResponded = False ' didn't get a response
             Return Nothing
         Else
             SentryResponded = True ' we got a response so we know that a sentry was there, now we need to know if it was valid
             ' At least 8 bytes are needed for the SID. A shorter reply returns Nothing with
             ' SentryResponded still True, so callers must check both.
-            If sendbytes.Length > 7 Then ' format is SIDstring[0] then ASCII message text to null terminator
-                Return New SentryIdent(theIPaddress, TagIDAt(sendbytes, &H0), StrzAt(sendbytes, &H8))
+            If replybytes.Length > 7 Then ' format is SIDstring[0] then ASCII message text to null terminator
+                Return New SentryIdent(theIPaddress, TagIDAt(replybytes, &H0), StrzAt(replybytes, &H8))
             End If
             Return Nothing ' should never come here
         End If
@@ -562,7 +562,7 @@ Public Class SentryNetworkInterface
 
     Public Sub WriteEmbeddedName(ByRef newname As String)
         ' The reply is not checked and SentryResponded is left unchanged.
-        Dim sendbytes() As Byte = CommsLink.BlockIO(CurrentSentryIPAddress, StringBytes("SETNAME:" & newname), CommsResponseTimeout_mS)
+        CommsLink.BlockIO(CurrentSentryIPAddress, StringBytes("SETNAME:" & newname), CommsResponseTimeout_mS)
         ' ignore any reply
     End Sub
 

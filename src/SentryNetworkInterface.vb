@@ -346,8 +346,8 @@ Public Class SentryNetworkInterface
         End Property
 
         Public Overrides Function ToString() As String
-            ' Str gives a leading space for a non-negative value, so a result of 5 appears as "
-            ' 5".
+            ' Str gives a leading space for a non-negative value, so a result of 5 appears as
+            ' " 5".
             Return myIPaddress & " - " & myADMTag & " - " & myMasterID & " - " & Str(myADMResult)
         End Function
 
